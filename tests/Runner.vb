@@ -1,6 +1,8 @@
 Imports System.Diagnostics
 Imports System.IO
-Imports System.Text
+
+' 同じ X 画面にキーを送るので、テストは一つずつ
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Starts the built program as the README does, from a copy of its output folder.
@@ -59,12 +61,6 @@ Public Module Runner
         End If
 
         Return strDir
-
-    End Function
-
-    Public Function Fnc_ReadReport(ByVal strFile As String) As String
-
-        Return File.ReadAllText(strFile, Encoding.GetEncoding("shift_jis"))
 
     End Function
 
