@@ -99,8 +99,8 @@ Public Class ReportTest
     <Fact>
     Public Sub Comparison_with_old_values_and_figures_written_back()
 
-        Dim strIni As String = Fnc_Ini().Replace("old01=0", "old01=1000").Replace("old02=0", "old02=1000").Replace("old04=0", "old04=5")
-        Dim strDir As String = Runner.Fnc_Run(strIni.Replace("name01=/" & vbLf & "old01=1000", "name01=/" & vbLf & "old01=1000000000000000"))
+        Dim strIni As String = Fnc_Ini().Replace("name01=/" & vbLf & "old01=0", "name01=/" & vbLf & "old01=1000000000000000")
+        Dim strDir As String = Runner.Fnc_Run(strIni.Replace("old01=0", "old01=1000").Replace("old02=0", "old02=1000").Replace("old04=0", "old04=5"))
         Dim strReport As String = Fnc_Report()
         Dim strNewIni As String = File.ReadAllText(Path.Combine(strDir, "FolderSize.ini"))
         Dim lngFree As Long = Fnc_DriveFree(strDir)
