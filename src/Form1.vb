@@ -38,7 +38,8 @@ Public Class Form1
 
         ' 前回情報ファイルリネーム
         If pshtPast <> 0 And File.Exists(pstrOutFile) Then
-            datDate = CDate(pstrOldDate)
+            ' Without olddate (as in a new ini), the previous report's write time stands for it.
+            If pstrOldDate = "" Then datDate = File.GetLastWriteTime(pstrOutFile) Else datDate = CDate(pstrOldDate)
             ' The previous report is renamed with the previous run time (olddate, stored as
             ' "yy/MM/dd HH:mm") stamped as yyMMddHHmm before the extension. This must happen
             ' before Sub_Write, which links to pstrOldFile, and before Sub_WriteFile, which
@@ -244,7 +245,8 @@ Public Class Form1
 
         ' 最大サイズを求める
         If pdblBarSize1GB = 0 Then
-            lngSizeMax = 0
+            ' From 1, so that folders that are all empty get 0px rather than a division by zero.
+            lngSizeMax = 1
             For l = 1 To MAX_FLD
                 If plngSize(l) > lngSizeMax Then lngSizeMax = plngSize(l)
             Next l
@@ -274,7 +276,7 @@ Public Class Form1
                 ' Positive means free space grew since the last run, so the sign is flipped to
                 ' report the change in used space: more free space shows as "-", less shows as
                 ' "+".
-                lngCnt = plngSizeDriveFree - CLng(pstrSizeDriveOld(l))
+                lngCnt = plngSizeDriveFree - CLng(Val(pstrSizeDriveOld(l)))
 
                 If lngCnt > 0 Then
                     strRate = "-" & lngCnt.ToString("#,0")
@@ -296,8 +298,9 @@ Public Class Form1
                 Call Sub_WriteBuf("<tr><td>" & pstrDrive(l) & "ドライブ<BR>")
 
                 ' The used fraction times drivebarmax; 1000GB total with 250GB free and
-                ' drivebarmax 400 gives 300px.
-                lngBar = CLng(((plngSizeDrive(l) - plngSizeDriveFree) / CDbl(plngSizeDrive(l))) * plngDriveBarMax)
+                ' drivebarmax 400 gives 300px. A drive that is not ready (total 0) gets no bar.
+                lngBar = 0
+                If plngSizeDrive(l) > 0 Then lngBar = CLng(((plngSizeDrive(l) - plngSizeDriveFree) / CDbl(plngSizeDrive(l))) * plngDriveBarMax)
 
                 Call Sub_WriteBuf("<div style=""border-style: solid ; border-width: 1px; background-color: #eee; width: " & plngDriveBarMax & "px; font-size: 12px;""><div style=""background-color: " & strColor & "; width: " & lngBar & "px; font-size: 12px;"">&nbsp;</div></div>")
 
@@ -324,7 +327,7 @@ Public Class Form1
                 End If
                 strFSize = Fnc_ChangeByte(plngSize(l))
                 strBar = plngSize(l).ToString("#,0")
-                lngCnt = plngSize(l) - CLng(pstrSizeOld(l))
+                lngCnt = plngSize(l) - CLng(Val(pstrSizeOld(l)))
                 If lngCnt > 0 Then
                     strRate = "+" & lngCnt.ToString("#,0")
                 Else
@@ -346,7 +349,7 @@ Public Class Form1
         ' The stopwatch started in Form1_Load, so this time includes the ini reading and the
         ' folder scan.
         sw.Stop()
-        strTime = "処理時間：" & sw.Elapsed.Hours.ToString("00") & ":" & sw.Elapsed.Minutes.ToString("00") & ":" & sw.Elapsed.Seconds.ToString("00") & "." & sw.Elapsed.Milliseconds.ToString
+        strTime = "処理時間：" & sw.Elapsed.Hours.ToString("00") & ":" & sw.Elapsed.Minutes.ToString("00") & ":" & sw.Elapsed.Seconds.ToString("00") & "." & sw.Elapsed.Milliseconds.ToString("000")
         Call Sub_WriteBuf("<BR><BR>" & strTime)
         Call Sub_WriteBuf("<BR><BR><font size=""1"">" & C_PRGNAME & " Ver. " & C_VER & "</font>")
 

@@ -46,13 +46,24 @@ Public Class ReportTest
 
         Dim strReport As String
 
-        Call Runner.Fnc_Run(Fnc_Ini())
+        ' 初回：ドライブとフォルダ A の old01 が無い ini
+        Call Runner.Fnc_Run(Fnc_Ini().Replace("old01=0" & vbLf, ""))
         strReport = Fnc_Report()
 
         Assert.Contains("<tr><td>A</td><td align=""right""><B>2.00KB</B></td><td><div style=""background-color: lightblue; width: 300px; font-size: 12px;"">2,048</div></td><td align=""right"">+2,048</td></tr>", strReport)
         Assert.Contains("<tr><td>B</td><td align=""right""><B>500B</B></td><td><div style=""background-color: lightblue; width: 73px; font-size: 12px;"">500</div></td>", strReport)
         Assert.Contains("<tr><td>N</td><td align=""right"">フォルダ無し</td><td><div style=""background-color: lightblue; width: 0px; font-size: 12px;"">0</div></td><td align=""right"">0</td></tr>", strReport)
         Assert.Equal(3, Regex.Matches(strReport, "<tr><td>[^<]*</td><td align=""right"">").Count)
+
+    End Sub
+
+    <Fact>
+    Public Sub Relative_bars_of_empty_folders()
+
+        Directory.CreateDirectory(Path.Combine(strData, "e"))
+        Call Runner.Fnc_Run(Fnc_Ini().Replace(strData & "/a", strData & "/e").Replace(strData & "/b", strData & "/e"))
+
+        Assert.Contains("<td align=""right""><B>0B</B></td><td><div style=""background-color: lightblue; width: 0px; font-size: 12px;"">0</div>", Fnc_Report())
 
     End Sub
 
@@ -122,6 +133,12 @@ Public Class ReportTest
 
         Assert.Equal("old", File.ReadAllText(Path.Combine(strData, "report2612010930.html")))
         Assert.Contains("<a href=""report2612010930.html"">前回：26/12/01 09:30</a>", Fnc_Report())
+
+        ' olddate の無い ini では、前回のレポートの更新日時で
+        Dim strStamp As String = File.GetLastWriteTime(Path.Combine(strData, "report.html")).ToString("yyMMddHHmm")
+        Call Runner.Fnc_Run(Fnc_Ini().Replace("olddate=26/12/01 09:30", "olddate="))
+
+        Assert.True(File.Exists(Path.Combine(strData, "report" & strStamp & ".html")))
 
     End Sub
 
