@@ -29,14 +29,13 @@ Module Module1
     Public pstrIniFull As String
     Public pstrOutFile As String
     ''' <summary>
-    ''' Index 0 is not used; loops run from 1 to MAX_DRV or MAX_FLD, which must not exceed these
-    ''' bounds.
+    ''' Index 0 is not used; loops run from 1 to MAX_DRV or MAX_FLD.
     ''' </summary>
-    Public pstrDrive(5) As String
-    Public pstrSizeDriveOld(5) As String
-    Public pstrName(20) As String
-    Public pstrFolder(20) As String
-    Public pstrSizeOld(20) As String
+    Public pstrDrive(MAX_DRV) As String
+    Public pstrSizeDriveOld(MAX_DRV) As String
+    Public pstrName(MAX_FLD) As String
+    Public pstrFolder(MAX_FLD) As String
+    Public pstrSizeOld(MAX_FLD) As String
     Public pstrPC As String
     Public plngDriveBarMax As Long
     Public pdblBarSize1GB As Double
