@@ -415,23 +415,23 @@ Public Class Form1
     ''' </summary>
     Public Function Fnc_ChangeByte(ByVal lngSize As Long) As String
 
-        Dim dblTmp As Decimal
+        Dim decTmp As Decimal
         Dim strByte As String
 
         strByte = ""
 
         If lngSize >= 1024000000000 Then
-            dblTmp = CDec(lngSize / 1024000000000)
-            strByte = dblTmp.ToString("0.00") & "TB"
+            decTmp = CDec(lngSize / 1024000000000)
+            strByte = decTmp.ToString("0.00") & "TB"
         ElseIf lngSize >= 1024000000 Then
-            dblTmp = CDec(lngSize / 1024000000)
-            strByte = dblTmp.ToString("0.00") & "GB"
+            decTmp = CDec(lngSize / 1024000000)
+            strByte = decTmp.ToString("0.00") & "GB"
         ElseIf lngSize >= 1024000 Then
-            dblTmp = CDec(lngSize / 1024000)
-            strByte = dblTmp.ToString("0.00") & "MB"
+            decTmp = CDec(lngSize / 1024000)
+            strByte = decTmp.ToString("0.00") & "MB"
         ElseIf lngSize >= 1024 Then
-            dblTmp = CDec(lngSize / 1024)
-            strByte = dblTmp.ToString("0.00") & "KB"
+            decTmp = CDec(lngSize / 1024)
+            strByte = decTmp.ToString("0.00") & "KB"
         Else
             strByte = lngSize.ToString("0") & "B"
         End If

@@ -66,7 +66,7 @@ Module Module1
     ''' </summary>
     Public Function GetDirectorySize(ByVal FolderName As String) As Long
 
-        Dim intLen As Long
+        Dim lngLen As Long
         Dim dirTarget As System.IO.DirectoryInfo
         Dim fileInfos As System.IO.FileInfo
         Dim dirInfos As System.IO.DirectoryInfo
@@ -80,17 +80,17 @@ Module Module1
             End If
 
             For Each fileInfos In dirTarget.GetFiles
-                intLen += fileInfos.Length
+                lngLen += fileInfos.Length
             Next
 
             For Each dirInfos In dirTarget.GetDirectories
-                intLen += GetDirectorySize(dirInfos.FullName)
+                lngLen += GetDirectorySize(dirInfos.FullName)
             Next
         Catch ex As UnauthorizedAccessException
             'ここではエラーを無視する
         End Try
 
-        GetDirectorySize = intLen
+        GetDirectorySize = lngLen
 
     End Function
 
