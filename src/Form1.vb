@@ -354,7 +354,7 @@ Public Class Form1
         Call Sub_WriteBuf("<BR><BR><font size=""1"">" & C_PRGNAME & " Ver. " & C_VER & "</font>")
 
         ' HTMLフッタ書込み
-        Call Sub_WriteHooter()
+        Call Sub_WriteFooter()
 
     End Sub
 
@@ -393,7 +393,7 @@ Public Class Form1
 
     End Sub
 
-    Public Sub Sub_WriteHooter()
+    Public Sub Sub_WriteFooter()
 
         Call Sub_WriteBuf("</BODY></HTML>")
 
