@@ -80,10 +80,7 @@ Public Class Form1
     Sub Sub_GetSize()
 
         Dim l As Long
-        Dim lngSize As Long, strMsg As String
 
-
-        strMsg = ""
 
         For l = 1 To MAX_FLD
             If Trim(pstrName(l)) <> "" Then
@@ -95,8 +92,7 @@ Public Class Form1
                 lblMsg.Update()
 
 
-                lngSize = GetDirectorySize(pstrFolder(l))
-                plngSize(l) = lngSize
+                plngSize(l) = GetDirectorySize(pstrFolder(l))
 
                 prbProc.Increment(1)
             Else
@@ -150,7 +146,7 @@ Public Class Form1
 
         intSize = GetPrivateProfileString(strSec, "pc", "", strBuffer, strBuffer.Capacity, pstrIniFull)
         pstrPC = strBuffer.ToString
-        plngDriveBarMax = CLng(GetPrivateProfileInt(C_CMN, "drivebarmax", 0, pstrIniFull))
+        plngDriveBarMax = GetPrivateProfileInt(C_CMN, "drivebarmax", 0, pstrIniFull)
         intSize = GetPrivateProfileString(C_CMN, "barSize1gb", "", strBuffer, strBuffer.Capacity, pstrIniFull)
         ' barSize1gb must be numeric; an empty or non-numeric value makes CDbl throw.
         pdblBarSize1GB = CDbl(strBuffer.ToString)
@@ -237,7 +233,7 @@ Public Class Form1
     Public Sub Sub_Write()
 
         Dim strColor As String
-        Dim l As Long, lngSizeMax As Long, lngRate As Long
+        Dim l As Long, lngSizeMax As Long
         Dim lngBar As Long, lngCnt As Long
         Dim strFSize As String, strRate As String, strBar As String
         Dim strTime As String
@@ -300,7 +296,7 @@ Public Class Form1
                 ' The used fraction times drivebarmax; 1000GB total with 250GB free and
                 ' drivebarmax 400 gives 300px. A drive that is not ready (total 0) gets no bar.
                 lngBar = 0
-                If plngSizeDrive(l) > 0 Then lngBar = CLng(((plngSizeDrive(l) - plngSizeDriveFree) / CDbl(plngSizeDrive(l))) * plngDriveBarMax)
+                If plngSizeDrive(l) > 0 Then lngBar = CLng(((plngSizeDrive(l) - plngSizeDriveFree) / plngSizeDrive(l)) * plngDriveBarMax)
 
                 Call Sub_WriteBuf("<div style=""border-style: solid ; border-width: 1px; background-color: #eee; width: " & plngDriveBarMax & "px; font-size: 12px;""><div style=""background-color: " & strColor & "; width: " & lngBar & "px; font-size: 12px;"">&nbsp;</div></div>")
 
@@ -321,7 +317,7 @@ Public Class Form1
                 ' 500MB give 300 and 75px. Otherwise the width is barSize1gb pixels per
                 ' 1,024,000,000 bytes; 50 and 2,048,000,000 bytes give 100px.
                 If pdblBarSize1GB = 0 Then
-                    lngBar = CLng(plngSize(l) / CDbl(lngSizeMax) * 300)
+                    lngBar = CLng(plngSize(l) / lngSizeMax * 300)
                 Else
                     lngBar = CLng(plngSize(l) / 1024000000 * pdblBarSize1GB)
                 End If
